@@ -1,0 +1,175 @@
+Imports System.Drawing.Drawing2D
+Imports System.Drawing.Text
+
+Public Class UserProgressBar
+    Inherits Control
+
+    Private min As UInt32
+    Private max As UInt32
+    Private CurVal As UInt32
+    Private orient As OrientationEnum
+    Private UText As String
+    Private Pimg As Bitmap
+    Private Gr As Graphics
+    Private Fclr As Color
+    Private WrText As WTenum
+    Private FS As FillStyleEnum
+
+
+    Sub New()
+        MyBase.New
+
+        Minimum = 0
+        Maximum = 100
+        CurrentValue = 0
+        WrText = WTenum.PercentageWithSumbol
+        ProgressOrientation = OrientationEnum.Horisontal
+        Me.Size = New System.Drawing.Size(100, 23)
+        Me.BackgroundImageLayout = ImageLayout.Stretch
+        Me.FillColor = Color.Green
+        Me.BackColor = SystemColors.Window
+        FillStyle = FillStyleEnum.Solid
+        DrawProgress()
+    End Sub
+
+    Enum OrientationEnum
+        Horisontal
+        Vertical
+    End Enum
+
+    Enum WTenum
+        Text
+        Percentage
+        PercentageWithSumbol
+        PartOfOne
+        None
+    End Enum
+
+    Enum FillStyleEnum
+        Solid
+        Texture
+    End Enum
+
+    Public Property Minimum() As UInt32
+        Get
+            Return min
+        End Get
+        Set(ByVal value As UInt32)
+            min = value
+            DrawProgress()
+        End Set
+    End Property
+
+    Public Property Maximum() As UInt32
+        Get
+            Return max
+        End Get
+        Set(ByVal value As UInt32)
+            max = value
+            DrawProgress()
+        End Set
+    End Property
+
+    Public Property CurrentValue() As UInt32
+        Get
+            Return CurVal
+        End Get
+        Set(ByVal value As UInt32)
+            CurVal = value
+            DrawProgress()
+        End Set
+    End Property
+
+    Public Property ProgressOrientation() As OrientationEnum
+        Get
+            Return orient
+        End Get
+        Set(ByVal value As OrientationEnum)
+            orient = value
+            DrawProgress()
+        End Set
+    End Property
+
+    Public Property FillColor() As Color
+        Get
+            Return Fclr
+        End Get
+        Set(ByVal value As Color)
+            Fclr = value
+            DrawProgress()
+        End Set
+    End Property
+
+    Public Property WrittenText() As WTenum
+        Get
+            Return WrText
+        End Get
+        Set(ByVal value As WTenum)
+            WrText = value
+            DrawProgress()
+        End Set
+    End Property
+
+    Public Property FillStyle() As FillStyleEnum
+        Get
+            Return FS
+        End Get
+        Set(ByVal value As FillStyleEnum)
+            FS = value
+            DrawProgress()
+        End Set
+    End Property
+
+    Private Sub DrawProgress()
+        Try
+            Pimg = New Bitmap(Me.Width, Me.Height, Imaging.PixelFormat.Format32bppArgb)
+            Gr = Graphics.FromImage(Pimg)
+            Gr.CompositingQuality = CompositingQuality.HighQuality
+            Gr.TextRenderingHint = TextRenderingHint.AntiAliasGridFit
+            Dim Fbrush As Brush
+            If FillStyle = FillStyleEnum.Solid Then
+                Fbrush = New SolidBrush(Me.FillColor)
+            Else
+                If ProgressOrientation = OrientationEnum.Horisontal Then
+                    Fbrush = New TextureBrush(My.Resources.hozpb)
+                Else
+                    Fbrush = New TextureBrush(My.Resources.verpb)
+                End If
+            End If
+            Dim Frect As Rectangle
+            If ProgressOrientation = OrientationEnum.Horisontal Then
+                Frect = New Rectangle(0, 0, CurVal / max * Me.Width, Me.Height)
+            Else
+                Frect = New Rectangle(0, Me.Height - CInt(CurVal / max * Me.Height), Me.Width, CurVal / max * Me.Height)
+            End If
+            Gr.FillRectangle(Fbrush, Frect)
+            Dim drawText As String = String.Empty
+            Select Case WrittenText
+                Case WTenum.None
+                    drawText = String.Empty
+                Case WTenum.PartOfOne
+                    drawText = CInt(CurVal / max)
+                Case WTenum.Percentage
+                    drawText = CInt(CurVal / max * 100)
+                Case WTenum.PercentageWithSumbol
+                    drawText = CInt(CurVal / max * 100) & "%"
+                Case WTenum.Text
+                    drawText = Text
+            End Select
+            Dim sf As New StringFormat
+            sf.Alignment = StringAlignment.Center
+            sf.LineAlignment = StringAlignment.Center
+            If ProgressOrientation = OrientationEnum.Vertical Then sf.FormatFlags = StringFormatFlags.DirectionVertical
+            Gr.DrawString(drawText, Font, New SolidBrush(ForeColor), New Rectangle(0, 0, Me.Width, Me.Height), sf)
+            BackgroundImage = Pimg
+        Catch
+        End Try
+    End Sub
+
+    Private Sub UserProgressBar_Changed(ByVal sender As Object, ByVal e As EventArgs) _
+            Handles Me.Resize, Me.ForeColorChanged, Me.FontChanged, Me.BackColorChanged
+        Pimg = New Bitmap(Me.Width, Me.Height, Imaging.PixelFormat.Format32bppArgb)
+        DrawProgress()
+    End Sub
+
+End Class

@@ -36,6 +36,7 @@ Class PanelManager
     Sub New(ByVal form As Main)
         'Инициализатор панели классов
         '================================================
+        IO.Directory.CreateDirectory(Settings.mcpath)
         SettingsInit.LoadSettings(Nothing) ' Инициализируем настройки
         ' Settings are loaded first because the page constructors read them; OptionPanel calls
         ' read while it is being built.

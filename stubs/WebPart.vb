@@ -4,7 +4,8 @@ Imports System.Text.RegularExpressions
 ''' Stand-in for the launcher's web part. Answers every path the launcher's links name, whatever the
 ''' host of the request, so the launcher reaches it through http_proxy. Its data lives in one folder:
 ''' users.txt (login:password:balance), skins/ and cloaks/ (NAME.png, gallery Skins.dat),
-''' clients/&lt;client&gt;/ (the client files that updates and the guard use) and theme.xml.
+''' clients/&lt;client&gt;/ (the client files that updates and the guard use), theme.xml, and
+''' update_&lt;client&gt;.upd where an owner writes the update list by hand (else it is built).
 ''' </summary>
 Public Class WebPart
     Private ReadOnly data As String
@@ -77,7 +78,7 @@ Public Class WebPart
             ElseIf name = "theme.xml" Then
                 answer = ReadStored("", name)
             ElseIf name.StartsWith("update_") AndAlso name.EndsWith(".upd") Then
-                answer = Text(UpdateList(request.Url, name.Substring(7, name.Length - 11)))
+                answer = If(ReadStored("", name), Text(UpdateList(request.Url, name.Substring(7, name.Length - 11))))
             ElseIf request.Url.AbsolutePath.Contains("/clients/") Then
                 Dim rel As String = Uri.UnescapeDataString(request.Url.AbsolutePath)
                 type = "application/octet-stream"
@@ -92,6 +93,7 @@ Public Class WebPart
         Try
             context.Response.StatusCode = status
             context.Response.ContentType = type
+            context.Response.ContentLength64 = If(answer Is Nothing, 0, answer.Length)
             If answer IsNot Nothing Then context.Response.OutputStream.Write(answer, 0, answer.Length)
             context.Response.Close()
         Catch ex As Exception
@@ -126,10 +128,10 @@ Public Class WebPart
         If password Is Nothing OrElse Not Regex.IsMatch(password, "^[\x21-\x7E]{4,15}$") Then Return "Bad passwd"
         If repass <> password Then Return "Bad repasswd"
         SyncLock sessions
-            If FindUser(user) IsNot Nothing Then Return "Account exists"
             Try
+                If FindUser(user) IsNot Nothing Then Return "Account exists"
                 File.AppendAllLines(Path.Combine(data, "users.txt"), {user & ":" & password & ":0"})
-            Catch ex As IOException
+            Catch ex As Exception
                 Return "Error"
             End Try
         End SyncLock

@@ -28,12 +28,16 @@ Module Harness
         Dim closer As New Timer With {.Interval = 50}
         AddHandler closer.Tick, AddressOf AnswerDialogs
         closer.Start()
+        Dim flags = GetType(Settings).GetFields(BindingFlags.NonPublic Or BindingFlags.Static).Where(Function(f) f.FieldType Is GetType(Boolean)).ToDictionary(Function(f) f, Function(f) f.GetValue(Nothing))
         Dim passed As Integer = 0, failed As Integer = 0
         For Each type In GetType(Harness).Assembly.GetTypes()
             If Not type.Name.EndsWith("Tests") Then Continue For
             For Each test In type.GetMethods(BindingFlags.Public Or BindingFlags.Static Or BindingFlags.DeclaredOnly)
                 Messages.Clear()
                 Answers.Clear()
+                For Each flag In flags
+                    flag.Key.SetValue(Nothing, flag.Value)
+                Next
                 Try
                     test.Invoke(Nothing, Nothing)
                     passed += 1
@@ -86,6 +90,26 @@ Module Harness
             Threading.Thread.Sleep(20)
         Loop
     End Sub
+
+    ''' <summary>The javaw.exe stand-in of stubs/.</summary>
+    Function Java() As String
+        Return Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../stubs/javaw.exe"))
+    End Function
+
+    ''' <summary>A PNG of that size, of noise where it must be large, written under the test folder.</summary>
+    Function Png(width As Integer, height As Integer, Optional noisy As Boolean = False) As String
+        Dim file As String = Path.Combine(Root, width & "x" & height & If(noisy, "noise", "") & ".png")
+        Dim random As New Random(width)
+        Using image As New Drawing.Bitmap(width, height)
+            For x = 0 To width - 1
+                For y = 0 To height - 1
+                    image.SetPixel(x, y, If(noisy, Drawing.Color.FromArgb(random.Next()), Drawing.Color.FromArgb(255, x * 3 Mod 256, y * 5 Mod 256, 90)))
+                Next
+            Next
+            image.Save(file, Drawing.Imaging.ImageFormat.Png)
+        End Using
+        Return file
+    End Function
 
     Sub Check(condition As Boolean, what As String)
         If Not condition Then Throw New Exception("expected: " & what)

@@ -8,11 +8,19 @@ Class Launcher
     Public ReadOnly Form As Main
     Public ReadOnly Manager As PanelManager
 
-    ''' <summary>Starts with the given settings.ini lines, or none.</summary>
+    ''' <summary>
+    ''' Starts as a new process would, with settings.ini holding the given lines, or as it is left
+    ''' when keepSettings.
+    ''' </summary>
     Sub New(ParamArray settingsLines As String())
+        Me.New(False, settingsLines)
+    End Sub
+
+    Sub New(keepSettings As Boolean, ParamArray settingsLines As String())
         Settings.slist.Clear()
+        CType(GetType(SettingsInit).GetField("options", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), IDictionary(Of String, String)).Clear()
         Directory.CreateDirectory(Settings.mcpath)
-        File.WriteAllLines(Settings.mcpath & "settings.ini", settingsLines)
+        If Not keepSettings Then File.WriteAllLines(Settings.mcpath & "settings.ini", settingsLines)
         Form = New Main()
         Form.Show()
         Manager = Harness.Field(Form, "pm")
@@ -33,6 +41,14 @@ Class Launcher
         Dim target = Control(page, name)
         GetType(Control).GetMethod("OnClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(target, {EventArgs.Empty})
         Application.DoEvents()
+    End Sub
+
+    ''' <summary>Logs in from the login page with the chosen mode (0 cabinet, 1 play at once).</summary>
+    Sub LogIn(user As String, password As String, Optional mode As Integer = 0)
+        Type("ap", "username", user)
+        Type("ap", "password", password)
+        CType(Control("ap", "offline"), ComboBox).SelectedIndex = mode
+        Click("ap", "btnLogin")
     End Sub
 
     Sub Type(page As String, name As String, text As String)

@@ -1,0 +1,49 @@
+Class LoginTests
+    Public Shared Sub LoginOpensCabinetWithGreetingAndBalance()
+        File.WriteAllLines(Path.Combine(Data, "users.txt"), {"player1:secret1:150"})
+        Using app As New Launcher()
+            app.LogIn("player1", "secret1")
+            Check(app.Visible("cp") And Not app.Visible("ap"), "cabinet shown")
+            CheckEqual("Привет, player1", app.Control("cp", "helloLabel").Text, "greeting")
+            CheckEqual("$150", app.Control("cp", "money").Text, "balance")
+            CheckEqual("player1", SettingsInit.Get("username"), "saved login")
+            app.Click("cp", "exitBtn")
+            Check(app.Visible("ap") And Not app.Visible("cp"), "exit returns to login")
+        End Using
+    End Sub
+
+    Public Shared Sub LoginMessagesForEmptyFieldsWrongPasswordAndNoWebPart()
+        File.WriteAllLines(Path.Combine(Data, "users.txt"), {"player1:secret1:150"})
+        Using app As New Launcher()
+            Dim message = Function() app.Control("ap", "mes").Text
+            app.LogIn("", "secret1")
+            CheckEqual("Заполните поле логина", message(), "empty login")
+            app.LogIn("player1", "")
+            CheckEqual("Заполните поле пароля", message(), "empty password")
+            app.LogIn("player1", "wrong")
+            CheckEqual("Неправильный логин или пароль!", message(), "wrong password")
+            Web.Stop()
+            Try
+                app.LogIn("player1", "secret1")
+                CheckEqual("Сервер авторизации не отвечает", message(), "web part down")
+            Finally
+                Web = New Stubs.WebPart(Data, WebPort, Settings.version)
+            End Try
+            Check(app.Visible("ap"), "still on the login page")
+        End Using
+    End Sub
+
+    Public Shared Sub RememberMeFillsTheLoginPageAtNextStart()
+        File.WriteAllLines(Path.Combine(Data, "users.txt"), {"player1:secret1:150"})
+        Using app As New Launcher()
+            CType(app.Control("ap", "remember"), CheckBox).Checked = True
+            app.LogIn("player1", "secret1")
+        End Using
+        Check(File.ReadAllText(Settings.mcpath & "settings.ini").Contains("password=secret1"), "password stored")
+        Using app As New Launcher(True)
+            CheckEqual("player1", app.Control("ap", "username").Text, "login prefilled")
+            CheckEqual("secret1", app.Control("ap", "password").Text, "password prefilled")
+            Check(CType(app.Control("ap", "remember"), CheckBox).Checked, "remember stays checked")
+        End Using
+    End Sub
+End Class

@@ -211,6 +211,8 @@ Class DownloadPanel
     End Sub
 
     Sub Downloader()
+        RootFolder = Settings.mcpath & Util.GetSelectedServer()
+        InfoFile = "update_" & Util.GetSelectedServer() & ".upd"
         DownloadClient.DownloadStringAsync(New Uri(NetFolder & InfoFile))
     End Sub
 

@@ -278,7 +278,7 @@ Class OptionPanel
                 IO.File.WriteAllText(Settings.mcpath + "theme.xml", My.Resources.theme)
             End Try
 
-        ElseIf IO.File.Exists(Settings.mcpath + "theme.xml") Then
+        ElseIf Not selectedtheme And IO.File.Exists(Settings.mcpath + "theme.xml") Then
             IO.File.Delete(Settings.mcpath + "theme.xml")
         End If
     End Sub

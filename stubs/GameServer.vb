@@ -29,11 +29,9 @@ Public Class GameServer
                     Dim stream = client.GetStream()
                     If stream.ReadByte() = &HFE Then
                         Dim text As String = "Stub server§" & web.OnlineCount & "§" & MaxPlayers
-                        Dim body As Byte() = Encoding.BigEndianUnicode.GetBytes(text)
-                        stream.WriteByte(&HFF)
-                        stream.WriteByte(CByte(text.Length >> 8))
-                        stream.WriteByte(CByte(text.Length And &HFF))
-                        stream.Write(body, 0, body.Length)
+                        Dim packet As New List(Of Byte) From {&HFF, CByte(text.Length >> 8), CByte(text.Length And &HFF)}
+                        packet.AddRange(Encoding.BigEndianUnicode.GetBytes(text))
+                        stream.Write(packet.ToArray(), 0, packet.Count)
                     End If
                 End Using
             Catch ex As Exception

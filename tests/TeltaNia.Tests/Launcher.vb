@@ -51,6 +51,12 @@ Class Launcher
         Click("ap", "btnLogin")
     End Sub
 
+    ''' <summary>Waits, as a user does, until the picture has loaded (Mono's PictureBox loads one at a time).</summary>
+    Sub WaitForPicture(page As String, name As String)
+        Dim download = GetType(PictureBox).GetProperty("ImageDownload", BindingFlags.Instance Or BindingFlags.NonPublic)
+        Harness.WaitFor(Function() Not CType(download.GetValue(Control(page, name)), Net.WebClient).IsBusy)
+    End Sub
+
     Sub Type(page As String, name As String, text As String)
         Control(page, name).Text = text
     End Sub

@@ -26,6 +26,21 @@ Class PlayTests
         End Using
     End Sub
 
+    Public Shared Sub PlayFindsTheInstalledJavaWhenThePathIsNotSet()
+        Settings.useJavaPath = False
+        Dim home As String = Path.Combine(Root, "jre")
+        Directory.CreateDirectory(Path.Combine(home, "bin"))
+        File.Copy(Java(), Path.Combine(home, "bin", "javaw.exe"), True)
+        Environment.SetEnvironmentVariable("JAVA_HOME", home)
+        Using app As New Launcher("username=walker")
+            CType(app.Control("ap", "offline"), ComboBox).SelectedIndex = 2
+            Dim before = JavaRuns().Length
+            CType(app.Control("ap", "btnPlay"), Button).PerformClick()
+            WaitFor(Function() JavaRuns().Length > before)
+            Check(JavaRuns().Last().EndsWith("walker 123456"), "started from JAVA_HOME")
+        End Using
+    End Sub
+
     Private Shared Function Session() As String
         Dim answer = GetType(Util).GetField("sess", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
         Return CStr(answer).Split(":"c)(1)

@@ -10,6 +10,7 @@ Module Harness
     Public Data As String = Path.Combine(Root, "web")
     Public Client As String = Path.Combine(Data, "clients", "PD - Industrial", "bin")
     Public Web As Stubs.WebPart
+    Public Game As Stubs.GameServer
     Public Messages As New List(Of String)
     Public Answers As New Queue(Of DialogResult)
     Private fileAnswer As KeyValuePair(Of FileDialog, String)
@@ -23,8 +24,7 @@ Module Harness
             File.WriteAllText(Path.Combine(Client, jar & ".jar"), jar & " of the test client")
         Next
         File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "theme.xml"), Path.Combine(Data, "theme.xml"))
-        Web = New Stubs.WebPart(Data, WebPort, Settings.version)
-        Dim game As New Stubs.GameServer(GamePort, Web)
+        StartStubs()
         Dim closer As New Timer With {.Interval = 50}
         AddHandler closer.Tick, AddressOf AnswerDialogs
         closer.Start()
@@ -51,6 +51,22 @@ Module Harness
         Console.WriteLine(passed & " passed, " & failed & " failed")
         Return If(failed = 0, 0, 1)
     End Function
+
+    Private Sub StartStubs()
+        Web = New Stubs.WebPart(Data, WebPort, Settings.version)
+        Game = New Stubs.GameServer(GamePort, Web)
+    End Sub
+
+    ''' <summary>Runs the action while the web part is down, then starts the stand-ins anew.</summary>
+    Sub WithWebPartDown(action As Action)
+        Web.Stop()
+        Game.Stop()
+        Try
+            action()
+        Finally
+            StartStubs()
+        End Try
+    End Sub
 
     ''' <summary>The next file dialog that opens picks this file.</summary>
     Sub AnswerFile(dialog As FileDialog, file As String)

@@ -22,13 +22,10 @@ Class LoginTests
             CheckEqual("Заполните поле пароля", message(), "empty password")
             app.LogIn("player1", "wrong")
             CheckEqual("Неправильный логин или пароль!", message(), "wrong password")
-            Web.Stop()
-            Try
-                app.LogIn("player1", "secret1")
-                CheckEqual("Сервер авторизации не отвечает", message(), "web part down")
-            Finally
-                Web = New Stubs.WebPart(Data, WebPort, Settings.version)
-            End Try
+            WithWebPartDown(Sub()
+                                app.LogIn("player1", "secret1")
+                                CheckEqual("Сервер авторизации не отвечает", message(), "web part down")
+                            End Sub)
             Check(app.Visible("ap"), "still on the login page")
         End Using
     End Sub

@@ -27,12 +27,7 @@ Class RegTests
                 Directory.Delete(Path.Combine(Data, "users.txt"))
                 File.Move(Path.Combine(Data, "users.bak"), Path.Combine(Data, "users.txt"))
             End Try
-            Web.Stop()
-            Try
-                CheckEqual("Сервер регистрации не отвечает", register("other1", "secret2", "secret2"), "no response")
-            Finally
-                Web = New Stubs.WebPart(Data, WebPort, Settings.version)
-            End Try
+            WithWebPartDown(Sub() CheckEqual("Сервер регистрации не отвечает", register("other1", "secret2", "secret2"), "no response"))
             app.Click("rp", "backBtn")
             Check(app.Visible("ap") And Not app.Visible("rp"), "back returns to login")
         End Using

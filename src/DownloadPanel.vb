@@ -211,8 +211,9 @@ Class DownloadPanel
     End Sub
 
     Sub Downloader()
-        RootFolder = Settings.mcpath & Util.GetSelectedServer()
-        InfoFile = "update_" & Util.GetSelectedServer() & ".upd"
+        Dim server As String = Util.GetSelectedServer()
+        RootFolder = Settings.mcpath & server
+        InfoFile = "update_" & server & ".upd"
         DownloadClient.DownloadStringAsync(New Uri(NetFolder & InfoFile))
     End Sub
 

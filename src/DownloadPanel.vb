@@ -73,7 +73,7 @@ Class DownloadPanel
 
     Private Sub DownloadClient_DownloadFileCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.AsyncCompletedEventArgs) Handles DownloadClient.DownloadFileCompleted
         If e.Error IsNot Nothing Then
-            Errorlog &= e.Error.ToString & vbNewLine & "----------" & vbNewLine
+            Errorlog &= ResultString.Item(CurrentNum).LocalPath & ": " & e.Error.Message & vbNewLine & "----------" & vbNewLine
         End If
 
         CurrentNum += 1
@@ -84,7 +84,7 @@ Class DownloadPanel
             IsFileLoading = False
             CurrentNum = 0
 
-            MessageBox.Show("Обновление клиента завершено.")
+            MessageBox.Show(If(Errorlog = String.Empty, "Обновление клиента завершено.", "Обновление клиента завершено с ошибками:" & vbNewLine & Errorlog))
 
             OriginString.Clear()
             ResultString.Clear()
@@ -96,12 +96,14 @@ Class DownloadPanel
     Private Sub DownloadClient_DownloadProgressChanged(ByVal sender As Object, ByVal e As System.Net.DownloadProgressChangedEventArgs) Handles DownloadClient.DownloadProgressChanged
         progrBar.Value = Math.Min(e.BytesReceived, progrBar.Maximum)
         prLabel.Text = e.ProgressPercentage & "%"
-        progrBar.Maximum = e.TotalBytesToReceive
+        progrBar.Maximum = Math.Max(e.TotalBytesToReceive, 0)
     End Sub
 
     Private Sub DownloadClient_DownloadStringCompleted(ByVal sender As Object, ByVal e As System.Net.DownloadStringCompletedEventArgs) Handles DownloadClient.DownloadStringCompleted
         If e.Error IsNot Nothing Then
-            Errorlog &= e.Error.ToString & vbNewLine & "----------" & vbNewLine
+            Errorlog &= e.Error.Message & vbNewLine & "----------" & vbNewLine
+            MessageBox.Show("Не удалось загрузить список обновлений:" & vbNewLine & Errorlog)
+            Me.Parent.DownloadComp()
             Exit Sub
         End If
 
@@ -214,6 +216,7 @@ Class DownloadPanel
         Dim server As String = Util.GetSelectedServer()
         RootFolder = Settings.mcpath & server
         InfoFile = "update_" & server & ".upd"
+        Errorlog = String.Empty
         DownloadClient.DownloadStringAsync(New Uri(NetFolder & InfoFile))
     End Sub
 

@@ -24,7 +24,7 @@ Class UpdateTests
         End Using
     End Sub
 
-    Public Shared Sub UpdateRefusesPathsOutsideTheClientFolder()
+    Public Shared Sub UpdateRefusesPathsOutsideTheClientFolderAndReportsFailures()
         File.WriteAllLines(Path.Combine(Data, "users.txt"), {"player1:secret1:150"})
         Dim list As String = Path.Combine(Data, "update_PD - Industrial.upd")
         File.WriteAllText(list, "http://forum.gameportal.example/clients/PD%20-%20Industrial/bin/lwjgl.jar[cell]0[cell]/../../outside.jar" & vbCrLf)
@@ -36,6 +36,15 @@ Class UpdateTests
                 WaitFor(Function() app.Visible("op"))
                 CheckEqual("Нечего загружать!!!", Messages.Last(), "outside path refused")
                 Check(Not File.Exists(Settings.mcpath & "outside.jar"), "nothing written outside")
+                File.WriteAllText(list, "http://forum.gameportal.example/clients/PD%20-%20Industrial/bin/missing.jar[cell]0[cell]/bin/missing.jar" & vbCrLf)
+                app.Click("op", "update")
+                WaitFor(Function() app.Visible("op"))
+                Check(Messages.Last().StartsWith("Обновление клиента завершено с ошибками:"), "failed download reported: " & Messages.Last())
+                WithWebPartDown(Sub()
+                                    app.Click("op", "update")
+                                    WaitFor(Function() app.Visible("op"))
+                                End Sub)
+                Check(Messages.Last().StartsWith("Не удалось загрузить список обновлений:"), "unreachable list reported: " & Messages.Last())
             End Using
         Finally
             File.Delete(list)

@@ -212,9 +212,11 @@ Class OptionPanel
 
     Private Sub readerServerList()
         Settings.monitor(Settings.slist, serverList, False)
-        ' The stored string is converted to Integer. It must be -1 or a valid index in the list
-        ' filled just above, otherwise the assignment throws.
-        serverList.SelectedIndex = SettingsInit.Get("server")
+        ' A stored value that is not -1 or an index of the list filled just above (an edited file,
+        ' or a list that has since shrunk) selects the first server. slistChange stores the choice
+        ' at once, so the cabinet and Util.GetSelectedServer read a valid index after this.
+        Dim saved As Integer
+        serverList.SelectedIndex = If(Integer.TryParse(SettingsInit.Get("server"), saved) AndAlso saved >= -1 AndAlso saved < serverList.Items.Count, saved, 0)
     End Sub
 
     ''' <summary>

@@ -122,6 +122,8 @@ Public Class UserProgressBar
 
     Private Sub DrawProgress()
         Try
+            ' A bitmap made by a resize and not yet shown is released before the next one is made.
+            If Pimg IsNot BackgroundImage Then Pimg.Dispose()
             Pimg = New Bitmap(Me.Width, Me.Height, Imaging.PixelFormat.Format32bppArgb)
             Gr = Graphics.FromImage(Pimg)
             Gr.CompositingQuality = CompositingQuality.HighQuality
@@ -131,28 +133,35 @@ Public Class UserProgressBar
                 Fbrush = New SolidBrush(Me.FillColor)
             Else
                 If ProgressOrientation = OrientationEnum.Horisontal Then
-                    Fbrush = New TextureBrush(My.Resources.hozpb)
+                    Using texture As Bitmap = My.Resources.hozpb
+                        Fbrush = New TextureBrush(texture)
+                    End Using
                 Else
-                    Fbrush = New TextureBrush(My.Resources.verpb)
+                    Using texture As Bitmap = My.Resources.verpb
+                        Fbrush = New TextureBrush(texture)
+                    End Using
                 End If
             End If
+            ' The filled part of the range from Minimum to Maximum.
+            Dim part As Double = (CDbl(CurVal) - min) / (CDbl(max) - min)
             Dim Frect As Rectangle
             If ProgressOrientation = OrientationEnum.Horisontal Then
-                Frect = New Rectangle(0, 0, CurVal / max * Me.Width, Me.Height)
+                Frect = New Rectangle(0, 0, part * Me.Width, Me.Height)
             Else
-                Frect = New Rectangle(0, Me.Height - CInt(CurVal / max * Me.Height), Me.Width, CurVal / max * Me.Height)
+                Frect = New Rectangle(0, Me.Height - CInt(part * Me.Height), Me.Width, part * Me.Height)
             End If
             Gr.FillRectangle(Fbrush, Frect)
+            Fbrush.Dispose()
             Dim drawText As String = String.Empty
             Select Case WrittenText
                 Case WTenum.None
                     drawText = String.Empty
                 Case WTenum.PartOfOne
-                    drawText = CInt(CurVal / max)
+                    drawText = Math.Round(part, 2)
                 Case WTenum.Percentage
-                    drawText = CInt(CurVal / max * 100)
+                    drawText = CInt(part * 100)
                 Case WTenum.PercentageWithSumbol
-                    drawText = CInt(CurVal / max * 100) & "%"
+                    drawText = CInt(part * 100) & "%"
                 Case WTenum.Text
                     drawText = Text
             End Select
@@ -160,15 +169,21 @@ Public Class UserProgressBar
             sf.Alignment = StringAlignment.Center
             sf.LineAlignment = StringAlignment.Center
             If ProgressOrientation = OrientationEnum.Vertical Then sf.FormatFlags = StringFormatFlags.DirectionVertical
-            Gr.DrawString(drawText, Font, New SolidBrush(ForeColor), New Rectangle(0, 0, Me.Width, Me.Height), sf)
+            Using textBrush As New SolidBrush(ForeColor)
+                Gr.DrawString(drawText, Font, textBrush, New Rectangle(0, 0, Me.Width, Me.Height), sf)
+            End Using
+            sf.Dispose()
+            Gr.Dispose()
+            Dim shown As Image = BackgroundImage
             BackgroundImage = Pimg
+            If shown IsNot Nothing Then shown.Dispose()
         Catch
         End Try
     End Sub
 
     Private Sub UserProgressBar_Changed(ByVal sender As Object, ByVal e As EventArgs) _
             Handles Me.Resize, Me.ForeColorChanged, Me.FontChanged, Me.BackColorChanged
-        Pimg = New Bitmap(Me.Width, Me.Height, Imaging.PixelFormat.Format32bppArgb)
+        If Me.Width > 0 And Me.Height > 0 Then Pimg = New Bitmap(Me.Width, Me.Height, Imaging.PixelFormat.Format32bppArgb)
         DrawProgress()
     End Sub
 

@@ -181,17 +181,22 @@ Class RandomSkin
             Dim im As New System.Drawing.Bitmap(filedialog.FileName)
             Dim nw As Single = im.PhysicalDimension.Width
             Dim nh As Single = im.PhysicalDimension.Height
+            im.Dispose()
             If (nlenn < 4500 And nw = 64 And nh = 32) Then
                 Try
+                    ' The count is read anew from the gallery, since others may have added skins.
+                    Client.DownloadFile(Settings.randomSkin & "Skins.dat", Settings.mcpath & "Skins.dat")
                     Count = File.ReadAllText(Settings.mcpath & "Skins.dat")
                 Catch
                     MessageBox.Show("Ошибка чтения Skins.dat")
+                    Exit Sub
                 End Try
                 Count = Count + 1
                 Try
                     File.WriteAllText(Settings.mcpath & "Skins.dat", Count)
                 Catch
                     MessageBox.Show("Ошибка записи Skins.dat")
+                    Exit Sub
                 End Try
                 Util.postFile("Skins", "data", Settings.mcpath & "Skins.dat", True, "file/text")
                 If File.Exists(Count & ".png") Then
@@ -206,7 +211,7 @@ Class RandomSkin
                 MessageBox.Show("Скин успешно загружен !", "Загрузка скина")
             ElseIf (nlenn > 4500 And nw = 64 And nh = 32) Then
                 MessageBox.Show("Ошибка ! Файл большого размера !", "Загрузка скина")
-            ElseIf (nlenn < 4500 And nw <> 64 And nh <> 32) Then
+            ElseIf (nlenn < 4500 And (nw <> 64 Or nh <> 32)) Then
                 MessageBox.Show("Ошибка ! Файл не соответствует пропорциональным размерам !", "Загрузка скина")
             Else
                 MessageBox.Show("Ошибка ! Файл не соответствует параметрам скина !", "Загрузка скина")
@@ -227,9 +232,14 @@ Class RandomSkin
     End Sub
     Private Sub install()
         Dim path As String = (iImage & ".png")
-        If Not File.Exists(path) Then
-            Client.DownloadFile(Settings.randomSkin & path, path)
-        End If
+        Try
+            If Not File.Exists(path) Then
+                Client.DownloadFile(Settings.randomSkin & path, path)
+            End If
+        Catch
+            MessageBox.Show("Не удалось установить скин!", "Ошибка")
+            Exit Sub
+        End Try
         Util.postFile(SettingsInit.Get("username"), "skin", path, True, "image/png")
         File.Delete(path)
         MessageBox.Show("Скин успешно установлен!", "Установка скина")

@@ -26,10 +26,10 @@ Class Util
                 Debug("Получен раскодированный ответ... " & MaskSession(sess))
                 If sess.Contains("Bad login") Then
                     Return PostResult.LGR_NOT_MATCH
-                ElseIf Not sess.Contains(Settings.version) Then
-                    Return PostResult.LGR_OLD_VERSION
                 ElseIf sess.Contains("Error") Then
                     Return PostResult.LGR_ERROR
+                ElseIf Not sess.Contains(Settings.version) Then
+                    Return PostResult.LGR_OLD_VERSION
                 Else
                     Return PostResult.LGR_SUCCESS
                 End If
@@ -38,6 +38,9 @@ Class Util
             If ex.Status = WebExceptionStatus.ConnectFailure Then
                 Return PostResult.LGR_NOT_RESPONSE
             End If
+        Catch ex As FormatException
+            ' The answer is not base64, such as an error page of the web part.
+            Return PostResult.LGR_ERROR
         End Try
         Return PostResult.LGR_NOT_RESPONSE
     End Function
@@ -288,6 +291,7 @@ Class Util
             Catch
                 result(0) = "Ошибка подключения!"
             End Try
+            socket.Close()
 
             If Not re(0) = 255 Then
                 result(0) = "Ошибка подключения!"

@@ -25,6 +25,18 @@ Class LoginTests
             WithWebPartDown(Sub()
                                 app.LogIn("player1", "secret1")
                                 CheckEqual("Сервер авторизации не отвечает", message(), "web part down")
+                                Using page As New Net.HttpListener
+                                    page.Prefixes.Add("http://*:" & WebPort & "/")
+                                    page.Start()
+                                    page.BeginGetContext(Sub(result)
+                                                             Dim answer = Text.Encoding.UTF8.GetBytes("<html><body>Fatal error</body></html>")
+                                                             Dim response = page.EndGetContext(result).Response
+                                                             response.OutputStream.Write(answer, 0, answer.Length)
+                                                             response.Close()
+                                                         End Sub, Nothing)
+                                    app.LogIn("player1", "secret1")
+                                End Using
+                                CheckEqual("Получена ошибка. Настройте веб-часть.", message(), "an error page for an answer")
                             End Sub)
             Check(app.Visible("ap"), "still on the login page")
         End Using

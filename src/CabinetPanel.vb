@@ -537,6 +537,7 @@ Inherits ThemePanel
                 Dim Skin As New Bitmap(filedialog.FileName)
                 Dim Width As Single = Skin.PhysicalDimension.Width
                 Dim Heigth As Single = Skin.PhysicalDimension.Height
+                Skin.Dispose()
                 ' The file is posted only when the size and both dimensions pass. The preview
                 ' reloads only after a successful post.
                 If fileLength < size And Width = wi And Heigth = hi Then
@@ -545,7 +546,7 @@ Inherits ThemePanel
                     ShowSkin()
                 ElseIf size < fileLength And wi = Width And hi = Heigth Then
                     MessageBox.Show("Ошибка ! Файл большого размера !", "Загрузка файла")
-                ElseIf size > fileLength And wi <> Width And hi <> Heigth Then
+                ElseIf size > fileLength And (wi <> Width Or hi <> Heigth) Then
                     MessageBox.Show("Ошибка ! Файл не соответствует пропорциональным размерам !", "Загрузка файла")
                 Else
                     MessageBox.Show("Ошибка ! Файл не соответствует параметрам !", "Загрузка файла")

@@ -28,6 +28,7 @@ Public NotInheritable Class SettingsInit
                     Add(currentRow(0), currentRow(1))
                 End If
             End While
+            .Close()
         End With
         Return True
     End Function

@@ -36,7 +36,7 @@ Class Settings
     'Path to minecraft
     Friend Shared mcpath As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "/.gallavel/"
     Friend Shared binary As String = mcpath & "bin/" 'Path to binary directory
-    Friend Shared mcСlass As String = "net.minecraft.client.Minecraft" 'Minecraft main class
+    Friend Shared mcClass As String = "net.minecraft.client.Minecraft" 'Minecraft main class
     Friend Shared useDlTheme As Boolean = False 'Disable theme
     Friend Shared useReg As Boolean = True 'Disable register
     Friend Shared goRegLink As Boolean = True 'Disable RegLink

@@ -165,7 +165,7 @@ Class Util
             run = "-cp " & Chr(34) & mcFld & "minecraft.jar;" & mcFld & "lwjgl.jar;" & mcFld &
                   "lwjgl_util.jar;" & mcFld & "jinput.jar" &
                   Chr(34) & " -Djava.library.path=" & Chr(34) & mcFld & "natives" & Chr(34) & " -Xmx" & memory & _
-                  "M -Xms" & memory & "M " & Settings.mcСlass & " " & login & " " & session
+                  "M -Xms" & memory & "M " & Settings.mcClass & " " & login & " " & session
             Util.Debug("Установка параметров " & MaskSession(run, session))
             Util.Debug("Запуск с параметрами " & java & ":" & MaskSession(run, session))
             Process.Start(java, run)

@@ -41,40 +41,40 @@ Class RandomSkin
     Private Sub searchLabelInit()
         searchLabel = New Label
         StyleTheme(searchLabel, "searchLabel")
-        [Pane].Controls.Add(searchLabel)
+        Pane.Controls.Add(searchLabel)
     End Sub
     Private Sub searchNumInit()
         searchNum = New TextBox
         StyleTheme(searchNum, "searchNum")
         AddHandler searchNum.KeyDown, AddressOf searchEnter
-        [Pane].Controls.Add(searchNum)
+        Pane.Controls.Add(searchNum)
     End Sub
     Private Sub searchInit()
         search = New Button
         StyleTheme(search, "search")
         AddHandler search.Click, AddressOf searchSkin
-        [Pane].Controls.Add(search)
+        Pane.Controls.Add(search)
     End Sub
     Private Sub goBackInit()
         backBtn = New Button
         StyleTheme(backBtn, "backBtn")
         backBtn.UseVisualStyleBackColor = True
         AddHandler backBtn.Click, AddressOf backBtnClick
-        [Pane].Controls.Add(backBtn)
+        Pane.Controls.Add(backBtn)
     End Sub
 
     Private Sub skinShow1Init()
         skinShow1 = New PictureBox
         skinShow1.Enabled = False
         StyleTheme(skinShow1, "skinShow1", False)
-        [Pane].Controls.Add(skinShow1)
+        Pane.Controls.Add(skinShow1)
     End Sub
 
     Private Sub skinShow2Init()
         skinShow2 = New PictureBox
         skinShow2.Enabled = False
         StyleTheme(skinShow2, "skinShow2", False)
-        [Pane].Controls.Add(skinShow2)
+        Pane.Controls.Add(skinShow2)
     End Sub
 
     Private Sub backInit()
@@ -83,7 +83,7 @@ Class RandomSkin
         back.Text = "<<"
         back.UseVisualStyleBackColor = True
         AddHandler back.Click, AddressOf backs
-        [Pane].Controls.Add(back)
+        Pane.Controls.Add(back)
     End Sub
 
     Private Sub fwdInit()
@@ -92,7 +92,7 @@ Class RandomSkin
         fwd.Text = ">>"
         fwd.UseVisualStyleBackColor = True
         AddHandler fwd.Click, AddressOf forwd
-        [Pane].Controls.Add(fwd)
+        Pane.Controls.Add(fwd)
     End Sub
 
     Private Sub installSkinInit()
@@ -103,7 +103,7 @@ Class RandomSkin
         AddHandler installSkin.MouseMove, AddressOf installMouseMove
         AddHandler installSkin.MouseLeave, AddressOf installMouseLeave
         AddHandler installSkin.Click, AddressOf install
-        [Pane].Controls.Add(installSkin)
+        Pane.Controls.Add(installSkin)
     End Sub
 
     Private Sub addNewSkinInit()
@@ -115,7 +115,7 @@ Class RandomSkin
         AddHandler addNewSkin.MouseLeave, AddressOf addNewMouseLeave
         AddHandler addNewSkin.Click, AddressOf LoadToLibary
         If Settings.useAddNewSkin Then
-            [Pane].Controls.Add(addNewSkin)
+            Pane.Controls.Add(addNewSkin)
         End If
     End Sub
 

@@ -25,7 +25,7 @@ Class RegPanel
         mesLabelInit()
     End Sub
     Private Sub backGroundInit()
-        [Pane].BackgroundImage = My.Resources.reg
+        Pane.BackgroundImage = My.Resources.reg
     End Sub
     Private Sub usernameInit()
         username = New TextBox
@@ -33,7 +33,7 @@ Class RegPanel
         username.BorderStyle = BorderStyle.None
         username.MaxLength = 15
         AddHandler username.KeyDown, AddressOf useMD
-        [Pane].Controls.Add(username)
+        Pane.Controls.Add(username)
     End Sub
     Private Sub passwdInit()
         passwd = New TextBox
@@ -42,7 +42,7 @@ Class RegPanel
         passwd.MaxLength = 15
         passwd.UseSystemPasswordChar = True
         AddHandler passwd.KeyDown, AddressOf passMD
-        [Pane].Controls.Add(passwd)
+        Pane.Controls.Add(passwd)
     End Sub
     Private Sub repasswdInit()
         repasswd = New TextBox
@@ -51,7 +51,7 @@ Class RegPanel
         repasswd.MaxLength = 15
         repasswd.UseSystemPasswordChar = True
         AddHandler repasswd.KeyDown, AddressOf repassMD
-        [Pane].Controls.Add(repasswd)
+        Pane.Controls.Add(repasswd)
     End Sub
     Private Sub backBtnInit()
         backBtn = New Label
@@ -59,7 +59,7 @@ Class RegPanel
         StyleTheme(backBtn, "backBtn")
         backBtn.Cursor = Cursors.Hand
         AddHandler backBtn.Click, AddressOf backBtnClick
-        [Pane].Controls.Add(backBtn)
+        Pane.Controls.Add(backBtn)
     End Sub
     Private Sub regBtnInit()
         regBtn = New Button
@@ -67,32 +67,32 @@ Class RegPanel
         StyleTheme(regBtn, "regBtn")
         regBtn.UseVisualStyleBackColor = False
         AddHandler regBtn.Click, AddressOf regBtnClick
-        [Pane].Controls.Add(regBtn)
+        Pane.Controls.Add(regBtn)
     End Sub
     Private Sub loginLabelInit()
         loginLabel = New Label
         loginLabel.AutoSize = True
         StyleTheme(loginLabel, "loginLabel")
-        [Pane].Controls.Add(loginLabel)
+        Pane.Controls.Add(loginLabel)
     End Sub
     Private Sub passLabelInit()
         passLabel = New Label
         passLabel.AutoSize = True
         StyleTheme(passLabel, "passLabel")
-        [Pane].Controls.Add(passLabel)
+        Pane.Controls.Add(passLabel)
     End Sub
     Private Sub repassLabelInit()
         repassLabel = New Label
         repassLabel.AutoSize = True
         StyleTheme(repassLabel, "repassLabel")
-        [Pane].Controls.Add(repassLabel)
+        Pane.Controls.Add(repassLabel)
     End Sub
     Private Sub mesLabelInit()
         mes = New Label
         mes.AutoSize = True
         StyleTheme(mes, "mes")
         mes.Visible = False
-        [Pane].Controls.Add(mes)
+        Pane.Controls.Add(mes)
     End Sub
     Private Sub backBtnClick(sender As Object, e As EventArgs)
         Parent.BackReg()

@@ -79,9 +79,8 @@ Inherits ThemePanel
     End Sub
 
     Private Sub skinMode1Init()
-        Dim localSkinMode1 = New PictureBox
-        localSkinMode1.Enabled = False
-        Me.skinMode1 = localSkinMode1
+        skinMode1 = New PictureBox
+        skinMode1.Enabled = False
         StyleTheme(skinMode1, "skinMode1", False)
         If Settings.useSkins Then
             Pane.Controls.Add(skinMode1)
@@ -89,9 +88,8 @@ Inherits ThemePanel
     End Sub
 
     Private Sub skinMode2Init()
-        Dim localSkinMode2 = New PictureBox
-        localSkinMode2.Enabled = False
-        Me.skinMode2 = localSkinMode2
+        skinMode2 = New PictureBox
+        skinMode2.Enabled = False
         StyleTheme(skinMode2, "skinMode2", False)
         If Settings.useSkins Then
             Pane.Controls.Add(skinMode2)
@@ -99,8 +97,7 @@ Inherits ThemePanel
     End Sub
 
     Private Sub upSkinInit()
-        Dim localUpSkin = New Label
-        Me.upSkin = localUpSkin
+        upSkin = New Label
         StyleTheme(upSkin, "upSkin")
         upSkin.Cursor = Cursors.Hand
         AddHandler upSkin.Click, AddressOf upSkinClick
@@ -112,8 +109,7 @@ Inherits ThemePanel
     End Sub
 
     Private Sub upCloakInit()
-        Dim localUpCloak = New Label
-        Me.upCloak = localUpCloak
+        upCloak = New Label
         StyleTheme(upCloak, "upCloak")
         upCloak.Cursor = Cursors.Hand
         AddHandler upCloak.Click, AddressOf upCloakClick
@@ -125,8 +121,7 @@ Inherits ThemePanel
     End Sub
 
     Private Sub delSkinInit()
-        Dim localDelSkin = New Label
-        Me.delSkin = localDelSkin
+        delSkin = New Label
         StyleTheme(delSkin, "delSkin")
         delSkin.Cursor = Cursors.Hand
         AddHandler delSkin.Click, AddressOf delSkinClick
@@ -138,8 +133,7 @@ Inherits ThemePanel
     End Sub
 
     Private Sub delCloakInit()
-        Dim localDelCloak = New Label
-        Me.delCloak = localDelCloak
+        delCloak = New Label
         StyleTheme(delCloak, "delCloak")
         delCloak.Cursor = Cursors.Hand
         AddHandler delCloak.Click, AddressOf delCloakClick
@@ -151,9 +145,8 @@ Inherits ThemePanel
     End Sub
 
     Private Sub noSkinInit()
-        Dim localNoSkin = New Label
-        localNoSkin.AutoSize = True
-        Me.noSkin = localNoSkin
+        noSkin = New Label
+        noSkin.AutoSize = True
         StyleTheme(noSkin, "noSkin")
 
         ' Shown in place of the skin previews when skins are off.
@@ -164,9 +157,8 @@ Inherits ThemePanel
     End Sub
 
     Private Sub noNewsInit()
-        Dim localNoNews = New Label
-        localNoNews.AutoSize = True
-        Me.noNews = localNoNews
+        noNews = New Label
+        noNews.AutoSize = True
         StyleTheme(noNews, "noNews")
         If Not Settings.useNews Then
             Pane.Controls.Add(noNews)
@@ -174,9 +166,8 @@ Inherits ThemePanel
     End Sub
 
     Private Sub btnPlayInit()
-        Dim localBtnPlay = New Label
-        localBtnPlay.AutoSize = True
-        Me.btnPlay = localBtnPlay
+        btnPlay = New Label
+        btnPlay.AutoSize = True
         StyleTheme(btnPlay, "btnPlay")
         btnPlay.Cursor = Cursors.Hand
         AddHandler btnPlay.MouseLeave, AddressOf playColorLeave
@@ -186,10 +177,9 @@ Inherits ThemePanel
     End Sub
 
     Private Sub goButtonInit()
-        Dim localGoButton = New Label
-        localGoButton.AutoSize = True
-        localGoButton.Cursor = Cursors.Hand
-        Me.goButton = localGoButton
+        goButton = New Label
+        goButton.AutoSize = True
+        goButton.Cursor = Cursors.Hand
         StyleTheme(goButton, "goSite")
         AddHandler goButton.Click, AddressOf buttonGo
         AddHandler goButton.MouseLeave, AddressOf siteColorLeave
@@ -198,9 +188,8 @@ Inherits ThemePanel
     End Sub
 
     Private Sub galleryInit()
-        Dim localGallery = New Label
-        localGallery.AutoSize = True
-        Me.gallery = localGallery
+        gallery = New Label
+        gallery.AutoSize = True
         StyleTheme(gallery, "gallery")
         gallery.Cursor = Cursors.Hand
         AddHandler gallery.Click, AddressOf galleryGo
@@ -212,9 +201,8 @@ Inherits ThemePanel
     End Sub
 
     Private Sub optionsLabelInit()
-        Dim localOptions = New Label
-        localOptions.AutoSize = True
-        Me.options = localOptions
+        options = New Label
+        options.AutoSize = True
         StyleTheme(options, "options")
         options.Cursor = Cursors.Hand
         AddHandler options.Click, AddressOf goPan
@@ -224,9 +212,8 @@ Inherits ThemePanel
     End Sub
 
     Private Sub exitBtnInit()
-        Dim localExitBtn = New Label
-        localExitBtn.AutoSize = True
-        Me.exitBtn = localExitBtn
+        exitBtn = New Label
+        exitBtn.AutoSize = True
         StyleTheme(exitBtn, "exitBtn")
         exitBtn.Cursor = Cursors.Hand
         AddHandler exitBtn.Click, AddressOf exitBtnClick
@@ -237,11 +224,10 @@ Inherits ThemePanel
 
 
     Private Sub serverListInit()
-        Dim LocalServerList = New ComboBox
-        LocalServerList.Cursor = Cursors.Hand
-        LocalServerList.DropDownStyle = ComboBoxStyle.DropDownList
-        LocalServerList.FormattingEnabled = True
-        Me.serverList = LocalServerList
+        serverList = New ComboBox
+        serverList.Cursor = Cursors.Hand
+        serverList.DropDownStyle = ComboBoxStyle.DropDownList
+        serverList.FormattingEnabled = True
         StyleTheme(serverList, "serverList", False)
         AddHandler serverList.SelectedIndexChanged, AddressOf monImageInit
         If Settings.useMonitor Then
@@ -265,9 +251,8 @@ Inherits ThemePanel
                 Pane.Controls.Add(serverShow2)
             End If
         Else
-            Dim LocalServerShow = New PictureBox
-            LocalServerShow.Enabled = False
-            Me.serverShow1 = LocalServerShow
+            serverShow1 = New PictureBox
+            serverShow1.Enabled = False
             StyleTheme(serverShow1, "serverShow", False)
 
             If Settings.useMonitor Then
@@ -278,9 +263,8 @@ Inherits ThemePanel
     End Sub
 
     Private Sub serversLabelInit()
-        Dim localServersLabel = New Label
-        localServersLabel.AutoSize = True
-        Me.serversLabel = localServersLabel
+        serversLabel = New Label
+        serversLabel.AutoSize = True
         StyleTheme(serversLabel, "serversLabel")
 
         If Settings.useMonitor Then
@@ -289,17 +273,15 @@ Inherits ThemePanel
     End Sub
 
     Private Sub helloLabelInit()
-        Dim LocalHello = New Label
-        LocalHello.AutoSize = True
-        Me.helloLabel = LocalHello
+        helloLabel = New Label
+        helloLabel.AutoSize = True
         StyleTheme(helloLabel, "helloLabel")
         Pane.Controls.Add(helloLabel)
     End Sub
 
     Private Sub moneyInit()
-        Dim LocalMoney = New Label
-        LocalMoney.AutoSize = True
-        Me.money = LocalMoney
+        money = New Label
+        money.AutoSize = True
         StyleTheme(money, "money")
 
         If Settings.useBalance Then
@@ -308,9 +290,8 @@ Inherits ThemePanel
     End Sub
 
     Private Sub balanceLabelInit()
-        Dim LocalBalanceLabel = New Label
-        LocalBalanceLabel.AutoSize = True
-        Me.balanceLabel = LocalBalanceLabel
+        balanceLabel = New Label
+        balanceLabel.AutoSize = True
         StyleTheme(balanceLabel, "balanceLabel")
 
         If Settings.useBalance Then

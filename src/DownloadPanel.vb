@@ -9,8 +9,6 @@ Class DownloadPanel
     Dim loadLabel As Label
     Dim prLabel As Label
 
-    Dim WC As New System.Net.WebClient
-
     Private WithEvents DownloadClient As New WebClient
 
     Private Structure StringList

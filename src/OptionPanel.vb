@@ -5,7 +5,7 @@ Class OptionPanel
     'Элементы интерфейса класса
     Private javaPath As TextBox
     Private memory As ListBox
-    Private update, javaBtn, clearAuth, saveBtn, backBtn, gogal, gamedir As Button
+    Private update, javaBtn, clearAuth, saveBtn, backBtn, gamedir As Button
     Private serverList As ComboBox
     Private dlTheme As CheckBox
     Private memLabel, javaLabel As Label
@@ -14,7 +14,6 @@ Class OptionPanel
     ''' already calls InitChildrens and read, so nothing reached from those may use fileDialog.
     ''' </summary>
     Private fileDialog As OpenFileDialog = New OpenFileDialog
-    Private _boolean As Boolean
 
     Sub New(ByVal parent As PanelManager)
         ' Uses the Size overload, so the pane sits at (0,0) with the same size as the form.

@@ -18,7 +18,6 @@ Class RandomSkin
     Private rand As New Random
     Dim iLeng As Integer
     Dim iImage As Integer
-    Dim BoL As Boolean
     Private Count As Integer
 
     Public Sub New(ByVal parent As PanelManager)

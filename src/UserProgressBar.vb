@@ -8,7 +8,6 @@ Public Class UserProgressBar
     Private max As UInt32
     Private CurVal As UInt32
     Private orient As OrientationEnum
-    Private UText As String
     Private Pimg As Bitmap
     Private Gr As Graphics
     Private Fclr As Color

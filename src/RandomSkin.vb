@@ -14,10 +14,10 @@ Class RandomSkin
     Private searchNum As TextBox
     Private filedialog As New OpenFileDialog
     Private Client As New System.Net.WebClient()
-    Private Bo As Boolean = False
+    Private countLoaded As Boolean = False
     Private rand As New Random
-    Dim iLeng As Integer
-    Dim iImage As Integer
+    Dim skinCount As Integer
+    Dim skinNumber As Integer
     Private Count As Integer
 
     Public Sub New(ByVal parent As PanelManager)
@@ -81,7 +81,7 @@ Class RandomSkin
         StyleTheme(back, "back")
         back.Text = "<<"
         back.UseVisualStyleBackColor = True
-        AddHandler back.Click, AddressOf backs
+        AddHandler back.Click, AddressOf backward
         Pane.Controls.Add(back)
     End Sub
 
@@ -90,7 +90,7 @@ Class RandomSkin
         StyleTheme(fwd, "fwd")
         fwd.Text = ">>"
         fwd.UseVisualStyleBackColor = True
-        AddHandler fwd.Click, AddressOf forwd
+        AddHandler fwd.Click, AddressOf forward
         Pane.Controls.Add(fwd)
     End Sub
 
@@ -112,7 +112,7 @@ Class RandomSkin
         StyleTheme(addNewSkin, "addNewSkin")
         AddHandler addNewSkin.MouseMove, AddressOf addNewMouseMove
         AddHandler addNewSkin.MouseLeave, AddressOf addNewMouseLeave
-        AddHandler addNewSkin.Click, AddressOf LoadToLibary
+        AddHandler addNewSkin.Click, AddressOf LoadToLibrary
         If Settings.useAddNewSkin Then
             Pane.Controls.Add(addNewSkin)
         End If
@@ -149,39 +149,39 @@ Class RandomSkin
         Util.StyleTheme("RandomSkin", control, controlName, useFontBackColorAndText)
     End Sub
 
-    Private Sub forwd()
-        If iImage = iLeng Then
-            iImage = 1
+    Private Sub forward()
+        If skinNumber = skinCount Then
+            skinNumber = 1
         Else
-            iImage = iImage + 1
+            skinNumber = skinNumber + 1
         End If
-        Me.unpageImage(iImage)
+        Me.showSkin(skinNumber)
     End Sub
-    Private Sub backs()
-        If iImage = 1 Then
-            iImage = iLeng
+    Private Sub backward()
+        If skinNumber = 1 Then
+            skinNumber = skinCount
         Else
-            iImage = iImage - 1
+            skinNumber = skinNumber - 1
         End If
-        Me.unpageImage(iImage)
+        Me.showSkin(skinNumber)
     End Sub
-    Private Sub unpageImage(path As String)
-        Me.skinShow1.ImageLocation = Settings.skinLink & path & "&mode=1"
-        Me.skinShow2.ImageLocation = Settings.skinLink & path & "&mode=2"
+    Private Sub showSkin(number As String)
+        Me.skinShow1.ImageLocation = Settings.skinLink & number & "&mode=1"
+        Me.skinShow2.ImageLocation = Settings.skinLink & number & "&mode=2"
     End Sub
-    Private Sub LoadToLibary()
+    Private Sub LoadToLibrary()
         filedialog.Filter = "Изображение 64x32 (*.png)|*.png"
         filedialog.FilterIndex = 1
         filedialog.FileName = Nothing
         filedialog.RestoreDirectory = True
         If filedialog.ShowDialog() = DialogResult.OK Then
             Dim skinFile As New System.IO.FileInfo(filedialog.FileName)
-            Dim nlenn = skinFile.Length
-            Dim im As New System.Drawing.Bitmap(filedialog.FileName)
-            Dim nw As Single = im.PhysicalDimension.Width
-            Dim nh As Single = im.PhysicalDimension.Height
-            im.Dispose()
-            If (nlenn < 4500 And nw = 64 And nh = 32) Then
+            Dim fileLength = skinFile.Length
+            Dim skinImage As New System.Drawing.Bitmap(filedialog.FileName)
+            Dim width As Single = skinImage.PhysicalDimension.Width
+            Dim height As Single = skinImage.PhysicalDimension.Height
+            skinImage.Dispose()
+            If (fileLength < 4500 And width = 64 And height = 32) Then
                 Try
                     ' The count is read anew from the gallery, since others may have added skins.
                     Client.DownloadFile(Settings.randomSkin & "Skins.dat", Settings.mcpath & "Skins.dat")
@@ -201,16 +201,16 @@ Class RandomSkin
                 If File.Exists(Count & ".png") Then
                     File.Delete(Count & ".png")
                 End If
-                File.Copy(filedialog.FileName.ToString, Count & ".png")
+                File.Copy(filedialog.FileName, Count & ".png")
                 Util.postFile(Count.ToString, "skin", filedialog.FileName, True, "image/png")
                 File.Delete(Count & ".png")
-                iLeng = Count
-                iImage = iLeng
-                Me.unpageImage(iImage)
+                skinCount = Count
+                skinNumber = skinCount
+                Me.showSkin(skinNumber)
                 MessageBox.Show("Скин успешно загружен !", "Загрузка скина")
-            ElseIf (nlenn > 4500 And nw = 64 And nh = 32) Then
+            ElseIf (fileLength > 4500 And width = 64 And height = 32) Then
                 MessageBox.Show("Ошибка ! Файл большого размера !", "Загрузка скина")
-            ElseIf (nlenn < 4500 And (nw <> 64 Or nh <> 32)) Then
+            ElseIf (fileLength < 4500 And (width <> 64 Or height <> 32)) Then
                 MessageBox.Show("Ошибка ! Файл не соответствует пропорциональным размерам !", "Загрузка скина")
             Else
                 MessageBox.Show("Ошибка ! Файл не соответствует параметрам скина !", "Загрузка скина")
@@ -218,19 +218,19 @@ Class RandomSkin
         End If
     End Sub
     Private Sub searchSkin()
-        Dim iFind As String
-        iFind = If(searchNum.Text = "" OrElse Not IsNumeric(searchNum.Text), "0", searchNum.Text)
-        If (iFind > iLeng Or iFind <= 0) Then
+        Dim wanted As String
+        wanted = If(searchNum.Text = "" OrElse Not IsNumeric(searchNum.Text), "0", searchNum.Text)
+        If (wanted > skinCount Or wanted <= 0) Then
             MessageBox.Show("Данного скина не существует!", "Ошибка")
             Return
         Else
-            iImage = iFind
-            unpageImage(iFind)
+            skinNumber = wanted
+            showSkin(wanted)
         End If
 
     End Sub
     Private Sub install()
-        Dim path As String = (iImage & ".png")
+        Dim path As String = skinNumber & ".png"
         Try
             If Not File.Exists(path) Then
                 Client.DownloadFile(Settings.randomSkin & path, path)
@@ -244,18 +244,18 @@ Class RandomSkin
         MessageBox.Show("Скин успешно установлен!", "Установка скина")
     End Sub
     Private Sub load()
-        If Bo = False Then
+        If countLoaded = False Then
             Try
                 Client.DownloadFile(Settings.randomSkin & "Skins.dat", Settings.mcpath & "Skins.dat")
-                iLeng = File.ReadAllText(Settings.mcpath & "Skins.dat")
-                searchNum.Text = iLeng
+                skinCount = File.ReadAllText(Settings.mcpath & "Skins.dat")
+                searchNum.Text = skinCount
             Catch ex As Exception
                 MessageBox.Show("Skins.dat не существует в папке " & Settings.randomSkin & ". Создайте его там пустым.")
             End Try
-            Bo = True
-            iImage = If(iLeng > 0, rand.Next(1, iLeng + 1), 0)
+            countLoaded = True
+            skinNumber = If(skinCount > 0, rand.Next(1, skinCount + 1), 0)
         End If
-        Me.unpageImage(iImage)
+        Me.showSkin(skinNumber)
     End Sub
     Public Overrides Sub Show()
         MyBase.Show()

@@ -13,10 +13,10 @@ Public NotInheritable Class SettingsInit
     ''' <summary>
     ''' Загрузка настроек
     ''' </summary>
-    ''' <param name="file__1">Файл настроек</param>
-    Private Shared Function _loadSettings(ByVal file__1$) As Boolean
-        If Not IO.File.Exists(file__1) Then Return False
-        Dim Reader As New FileIO.TextFieldParser(file__1)
+    ''' <param name="fileName">Файл настроек</param>
+    Private Shared Function _loadSettings(ByVal fileName$) As Boolean
+        If Not IO.File.Exists(fileName) Then Return False
+        Dim Reader As New FileIO.TextFieldParser(fileName)
         With Reader
             Dim currentRow As String()
             .CommentTokens = New String() {"###"}
@@ -91,23 +91,23 @@ Public NotInheritable Class SettingsInit
     ''' <param name="file">Файл настроек, или Nothing - файл по умолчанию</param>
     Public Shared Sub Save(Optional ByVal [file] As String = Nothing)
         If [file] Is Nothing Then
-            _writeDefaultSettings(SettingsFile)
+            _writeSettings(SettingsFile)
         Else
-            _writeDefaultSettings([file])
+            _writeSettings([file])
         End If
     End Sub
     ''' <summary>
     ''' Сохранение настроек в файл
     ''' </summary>
-    ''' <param name="file__1">Файл настроек</param>
+    ''' <param name="fileName">Файл настроек</param>
     ''' <returns>Удалось ли сохранить файл настроек</returns>
-    Private Shared Function _writeDefaultSettings(file__1$) As Boolean
+    Private Shared Function _writeSettings(fileName$) As Boolean
         Try
             Dim settingText$ = ""
             For Each pair As KeyValuePair(Of String, String) In options
                 settingText &= pair.Key & "=" & pair.Value & vbNewLine
             Next
-            System.IO.File.WriteAllText(file__1, settingText)
+            System.IO.File.WriteAllText(fileName, settingText)
             Return True
         Catch ex As Exception
             Return False

@@ -21,8 +21,8 @@ Class Util
             If test = True Then
                 Return PostResult.LGR_SUCCESS
             Else
-                Dim responce As String = post(Settings.launchLink, "action=" + If(Settings.debug, "debug", "auth") + "&user=" + WebUtility.UrlEncode(login) + "&password=" + WebUtility.UrlEncode(password) + "&client=" + GetSelectedServer)
-                sess = Encoding.ASCII.GetString(FromBase64(responce))
+                Dim response As String = post(Settings.launchLink, "action=" + If(Settings.debug, "debug", "auth") + "&user=" + WebUtility.UrlEncode(login) + "&password=" + WebUtility.UrlEncode(password) + "&client=" + GetSelectedServer)
+                sess = Encoding.ASCII.GetString(FromBase64(response))
                 Debug("Получен раскодированный ответ... " & MaskSession(sess))
                 If sess.Contains("Bad login") Then
                     Return PostResult.LGR_NOT_MATCH
@@ -86,8 +86,7 @@ Class Util
     Private Shared Function post(address As String, param As String, Optional ByVal fullmode As Boolean = True) As String
         Dim wClient As New WebClient()
         wClient.Headers(HttpRequestHeader.ContentType) = "application/x-www-form-urlencoded"
-        Dim result As String = wClient.UploadString(address, "POST", param)
-        Return result
+        Return wClient.UploadString(address, "POST", param)
     End Function
 
     Shared Sub StyleTheme(panel As String, control As Control, controlName As String, Optional useFontBackColorAndText As Boolean = True)
@@ -100,8 +99,8 @@ Class Util
             Dim m_xmld As Xml.XPath.XPathDocument = New Xml.XPath.XPathDocument(
                 If(File.Exists(Settings.mcpath + "theme.xml") OrElse SettingsInit.Get("dltheme") = "1",
                    Settings.mcpath + "theme.xml", Settings.updateLink + "theme.xml"))
-            Dim control_text = "", loc = "", backcolor = "", forecolor = "", textFont = "", sn = "", fsize As Single
-            sn =
+            Dim control_text = "", loc = "", backcolor = "", forecolor = "", textFont = "", controlSize = "", fsize As Single
+            controlSize =
                 (m_xmld.CreateNavigator().SelectSingleNode("/panel/" + panel + "/Controls/" + controlName + "/@size")) _
                 .Value
             loc =
@@ -119,7 +118,7 @@ Class Util
                 forecolors = Split(forecolor, ",")
             End If
             Dim locs As String() = Split(loc, ",")
-            Dim sizes As String() = Split(sn, ",")
+            Dim sizes As String() = Split(controlSize, ",")
             With control
                 .Location = New Point(CInt(locs(0)), CInt(locs(1)))
                 .Size = New Size(CInt(sizes(0)), CInt(sizes(1)))
@@ -195,19 +194,19 @@ Class Util
             If useGuard Then
                 Dim mcFld As String = Settings.mcpath & GetSelectedServer() & "/bin/"
                 Util.Debug("Установка путей к MineCraft " & mcFld)
-                Dim run(3) As String, resu As String
-                resu = post(Settings.launchLink, "action=guard&client=" + GetSelectedServer)
-                Dim datas As String() = Split(Encoding.ASCII.GetString(FromBase64(resu)), ":")
+                Dim jars(3) As String, guardResponse As String
+                guardResponse = post(Settings.launchLink, "action=guard&client=" + GetSelectedServer)
+                Dim hashes As String() = Split(Encoding.ASCII.GetString(FromBase64(guardResponse)), ":")
 
-                run(0) = mcFld & "jinput.jar"
-                run(1) = mcFld & "lwjgl_util.jar"
-                run(2) = mcFld & "lwjgl.jar"
-                run(3) = mcFld & "minecraft.jar"
-                For i = 0 To run.Length - 1
-                    Dim hash As String = Util.md5(File.ReadAllText(run(i), Encoding.Default))
-                    Util.Debug("Проверка md5 файлов... Файл " + hash + " : " + datas(i))
-                    If hash <> datas(i) Then
-                        Util.Debug("Проверка не прошла успешно. md5: " + hash + "!=" + datas(i))
+                jars(0) = mcFld & "jinput.jar"
+                jars(1) = mcFld & "lwjgl_util.jar"
+                jars(2) = mcFld & "lwjgl.jar"
+                jars(3) = mcFld & "minecraft.jar"
+                For i = 0 To jars.Length - 1
+                    Dim hash As String = Util.md5(File.ReadAllText(jars(i), Encoding.Default))
+                    Util.Debug("Проверка md5 файлов... Файл " + hash + " : " + hashes(i))
+                    If hash <> hashes(i) Then
+                        Util.Debug("Проверка не прошла успешно. md5: " + hash + "!=" + hashes(i))
                         Throw New Exception
                     End If
                 Next
@@ -277,7 +276,7 @@ Class Util
         Try
             Dim result(2) As String
             result(0) = ""
-            Dim inc As String = ""
+            Dim reply As String = ""
             Dim hostEntry As IPHostEntry = Dns.GetHostEntry(ip)
             Dim address As IPAddress = hostEntry.AddressList(0)
             Dim ipe As IPEndPoint = New IPEndPoint(address, port)
@@ -286,8 +285,8 @@ Class Util
             Dim re As Byte() = New Byte(255) {}
             Try
                 socket.Connect(ipe)
-                socket.Client.Send(sendB, 0, 1, SocketFlags.None)
-                socket.Client.Receive(re, 256, SocketFlags.None)
+                socket.Client.Send(sendB, 0, sendB.Length, SocketFlags.None)
+                socket.Client.Receive(re, re.Length, SocketFlags.None)
             Catch
                 result(0) = "Ошибка подключения!"
             End Try
@@ -296,13 +295,13 @@ Class Util
             If Not re(0) = 255 Then
                 result(0) = "Ошибка подключения!"
             End If
-            For Each bytes As Byte In re
-                If Not bytes = 255 AndAlso bytes > 25 Then
-                    inc = inc + String.Format("{0}", ChrW(bytes))
+            For Each b As Byte In re
+                If Not b = 255 AndAlso b > 25 Then
+                    reply = reply + ChrW(b)
                 End If
             Next
             If result(0) = "" Then
-                result = inc.Split(New String() {"§"}, StringSplitOptions.None)
+                result = reply.Split(New String() {"§"}, StringSplitOptions.None)
             End If
             Return result
         Catch

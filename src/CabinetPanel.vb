@@ -205,7 +205,7 @@ Inherits ThemePanel
         options.AutoSize = True
         StyleTheme(options, "options")
         options.Cursor = Cursors.Hand
-        AddHandler options.Click, AddressOf goPan
+        AddHandler options.Click, AddressOf optionsClick
         AddHandler options.MouseLeave, AddressOf optionColorLeave
         AddHandler options.MouseMove, AddressOf optionColorMove
         Pane.Controls.Add(options)
@@ -325,7 +325,7 @@ Inherits ThemePanel
         Parent.LoggedOut()
     End Sub
 
-    Private Sub goPan()
+    Private Sub optionsClick()
         Parent.Options()
     End Sub
 

@@ -111,7 +111,7 @@ Class OptionPanel
         clearAuth = New Button()
         StyleTheme(clearAuth, "clearAuth")
         clearAuth.UseVisualStyleBackColor = True
-        AddHandler clearAuth.Click, AddressOf deleteA
+        AddHandler clearAuth.Click, AddressOf clearAuthClick
         Pane.Controls.Add(clearAuth)
     End Sub
 
@@ -252,7 +252,7 @@ Class OptionPanel
         MessageBox.Show("Настройки успешно сохранены!", "Сообщение")
     End Sub
 
-    Private Sub deleteA()
+    Private Sub clearAuthClick()
         SettingsInit.Set("username", Nothing)
         SettingsInit.Set("password", Nothing)
         SettingsInit.Set("saveloginpass", "0")

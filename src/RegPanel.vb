@@ -32,7 +32,7 @@ Class RegPanel
         StyleTheme(username, "username")
         username.BorderStyle = BorderStyle.None
         username.MaxLength = 15
-        AddHandler username.KeyDown, AddressOf useMD
+        AddHandler username.KeyDown, AddressOf usernameKeyDown
         Pane.Controls.Add(username)
     End Sub
     Private Sub passwdInit()
@@ -41,7 +41,7 @@ Class RegPanel
         passwd.BorderStyle = BorderStyle.None
         passwd.MaxLength = 15
         passwd.UseSystemPasswordChar = True
-        AddHandler passwd.KeyDown, AddressOf passMD
+        AddHandler passwd.KeyDown, AddressOf passwdKeyDown
         Pane.Controls.Add(passwd)
     End Sub
     Private Sub repasswdInit()
@@ -50,7 +50,7 @@ Class RegPanel
         StyleTheme(repasswd, "repasswd")
         repasswd.MaxLength = 15
         repasswd.UseSystemPasswordChar = True
-        AddHandler repasswd.KeyDown, AddressOf repassMD
+        AddHandler repasswd.KeyDown, AddressOf repasswdKeyDown
         Pane.Controls.Add(repasswd)
     End Sub
     Private Sub backBtnInit()
@@ -105,17 +105,17 @@ Class RegPanel
     Private Sub regBtnClick()
         regIn(username.Text, passwd.Text, repasswd.Text)
     End Sub
-    Private Sub useMD(sender As Object, e As KeyEventArgs)
+    Private Sub usernameKeyDown(sender As Object, e As KeyEventArgs)
         If e.KeyCode = Keys.Enter Then
             Call regBtnClick()
         End If
     End Sub
-    Private Sub passMD(sender As Object, e As KeyEventArgs)
+    Private Sub passwdKeyDown(sender As Object, e As KeyEventArgs)
         If e.KeyCode = Keys.Enter Then
             Call regBtnClick()
         End If
     End Sub
-    Private Sub repassMD(sender As Object, e As KeyEventArgs)
+    Private Sub repasswdKeyDown(sender As Object, e As KeyEventArgs)
         If e.KeyCode = Keys.Enter Then
             Call regBtnClick()
         End If

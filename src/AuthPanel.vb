@@ -190,7 +190,7 @@ Class AuthPanel : Inherits ThemePanel
         Util.StyleTheme("AuthPanel", control, controlName, useFontBackColorAndText)
     End Sub
     Private Sub SaveLoginPass()
-        SettingsInit.Set("username", If(_rememberLP, username.Text, username.Text))
+        SettingsInit.Set("username", username.Text)
         SettingsInit.Set("password", If(_rememberLP, password.Text, ""))
         SettingsInit.Set("saveloginpass", If(_rememberLP, "1", "0"))
     End Sub

@@ -517,17 +517,17 @@ Inherits ThemePanel
                 ' shows the generic failure message.
                 Dim Skin As New Bitmap(filedialog.FileName)
                 Dim Width As Single = Skin.PhysicalDimension.Width
-                Dim Heigth As Single = Skin.PhysicalDimension.Height
+                Dim Height As Single = Skin.PhysicalDimension.Height
                 Skin.Dispose()
                 ' The file is posted only when the size and both dimensions pass. The preview
                 ' reloads only after a successful post.
-                If fileLength < size And Width = wi And Heigth = hi Then
+                If fileLength < size And Width = wi And Height = hi Then
                     Util.postFile(SettingsInit.Get("username"), type, filedialog.FileName, True, "image/png")
                     MessageBox.Show("Файл успешно загружен !", "Загрузка файла")
                     ShowSkin()
-                ElseIf size < fileLength And wi = Width And hi = Heigth Then
+                ElseIf size < fileLength And wi = Width And hi = Height Then
                     MessageBox.Show("Ошибка ! Файл большого размера !", "Загрузка файла")
-                ElseIf size > fileLength And (wi <> Width Or hi <> Heigth) Then
+                ElseIf size > fileLength And (wi <> Width Or hi <> Height) Then
                     MessageBox.Show("Ошибка ! Файл не соответствует пропорциональным размерам !", "Загрузка файла")
                 Else
                     MessageBox.Show("Ошибка ! Файл не соответствует параметрам !", "Загрузка файла")

@@ -229,7 +229,7 @@ Class OptionPanel
         If Not (CDbl(memory.Text) * 1024 * 1024 > My.Computer.Info.TotalPhysicalMemory) Then
             ' Example: 4096 MB is 4,294,967,296 bytes, which passes on a machine with 8 GB. 16384
             ' MB is 17,179,869,184 bytes and is refused there.
-            SettingsInit.Set("memory", CStr(memory.Text))
+            SettingsInit.Set("memory", memory.Text)
         Else
             MsgBox("Вы указали слишком большое кол-во памяти ОЗУ")
             Exit Sub
@@ -286,7 +286,7 @@ Class OptionPanel
 #End Region
 
 
-#Region "Inerface"
+#Region "Interface"
     ''' <summary>
     ''' Also runs from the base constructor, before this class's own field initializers.
     ''' </summary>

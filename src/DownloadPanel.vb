@@ -11,15 +11,15 @@ Class DownloadPanel
 
     Private WithEvents DownloadClient As New WebClient
 
-    Private Structure StringList
+    Private Structure UpdateFile
         Dim ServerPath As String
         Dim ServerHash_MD5 As String
         Dim LocalPath As String
         Dim LocalHash_MD5 As String
     End Structure
 
-    Dim OriginString As New List(Of StringList)
-    Dim ResultString As New List(Of StringList)
+    Dim ListedFiles As New List(Of UpdateFile)
+    Dim ChangedFiles As New List(Of UpdateFile)
 
     Dim CurrentNum As Integer = 0
 
@@ -71,12 +71,12 @@ Class DownloadPanel
 
     Private Sub DownloadClient_DownloadFileCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.AsyncCompletedEventArgs) Handles DownloadClient.DownloadFileCompleted
         If e.Error IsNot Nothing Then
-            Errorlog &= ResultString.Item(CurrentNum).LocalPath & ": " & e.Error.Message & vbNewLine & "----------" & vbNewLine
+            Errorlog &= ChangedFiles.Item(CurrentNum).LocalPath & ": " & e.Error.Message & vbNewLine & "----------" & vbNewLine
         End If
 
         CurrentNum += 1
 
-        If CurrentNum < ResultString.Count Then
+        If CurrentNum < ChangedFiles.Count Then
             BeginDownload(CurrentNum)
         Else
             IsFileLoading = False
@@ -84,8 +84,8 @@ Class DownloadPanel
 
             MessageBox.Show(If(Errorlog = String.Empty, "Обновление клиента завершено.", "Обновление клиента завершено с ошибками:" & vbNewLine & Errorlog))
 
-            OriginString.Clear()
-            ResultString.Clear()
+            ListedFiles.Clear()
+            ChangedFiles.Clear()
 
             Me.Parent.DownloadComp()
         End If
@@ -105,37 +105,37 @@ Class DownloadPanel
             Exit Sub
         End If
 
-        Dim SplitResult() As String = e.Result.Split(seprow, StringSplitOptions.RemoveEmptyEntries)
+        Dim rows() As String = e.Result.Split(seprow, StringSplitOptions.RemoveEmptyEntries)
 
-        Dim line As String, Splited() As String
-        Dim sl As StringList
+        Dim line As String, cells() As String
+        Dim entry As UpdateFile
 
-        For Each line In SplitResult
-            Splited = line.Split(sepcell, StringSplitOptions.RemoveEmptyEntries)
+        For Each line In rows
+            cells = line.Split(sepcell, StringSplitOptions.RemoveEmptyEntries)
 
-            sl = New StringList
+            entry = New UpdateFile
 
-            sl.ServerPath = Splited.GetValue(0)
-            sl.ServerHash_MD5 = Splited.GetValue(1)
-            sl.LocalPath = RootFolder & Splited.GetValue(2)
+            entry.ServerPath = cells(0)
+            entry.ServerHash_MD5 = cells(1)
+            entry.LocalPath = RootFolder & cells(2)
 
-            If IsInsideRoot(sl.LocalPath) Then
-                OriginString.Add(sl)
+            If IsInsideRoot(entry.LocalPath) Then
+                ListedFiles.Add(entry)
             Else
-                Errorlog &= sl.LocalPath & vbNewLine & "----------" & vbNewLine
+                Errorlog &= entry.LocalPath & vbNewLine & "----------" & vbNewLine
             End If
         Next
 
         Add_LocalHashes_makeDirs()
 
-        If ResultString.Count = 0 Then
+        If ChangedFiles.Count = 0 Then
             IsFileLoading = False
             CurrentNum = 0
 
             MessageBox.Show("Нечего загружать!!!")
 
-            OriginString.Clear()
-            ResultString.Clear()
+            ListedFiles.Clear()
+            ChangedFiles.Clear()
 
             Me.Parent.DownloadComp()
         Else
@@ -156,10 +156,10 @@ Class DownloadPanel
         Return False
     End Function
 
-    Private Sub BeginDownload(CN As Integer)
+    Private Sub BeginDownload(index As Integer)
         IsFileLoading = True
-        loadLabel.Text = "Загрузка пакетов: " & CurrentNum + 1 & "/" & ResultString.Count
-        DownloadClient.DownloadFileAsync(New Uri(ResultString.Item(CN).ServerPath), ResultString.Item(CN).LocalPath)
+        loadLabel.Text = "Загрузка пакетов: " & CurrentNum + 1 & "/" & ChangedFiles.Count
+        DownloadClient.DownloadFileAsync(New Uri(ChangedFiles.Item(index).ServerPath), ChangedFiles.Item(index).LocalPath)
     End Sub
 
     Private Function GetHash(filepath As String) As String
@@ -194,11 +194,11 @@ Class DownloadPanel
     End Function
 
     Private Sub Add_LocalHashes_makeDirs()
-        Dim item As StringList
-        For Each item In OriginString
+        Dim item As UpdateFile
+        For Each item In ListedFiles
             item.LocalHash_MD5 = GetHash(item.LocalPath)
             If Not item.ServerHash_MD5.Equals(item.LocalHash_MD5) Then
-                ResultString.Add(item)
+                ChangedFiles.Add(item)
                 If Not Directory.Exists(Path.GetDirectoryName(item.LocalPath)) Then
                     Try
                         Directory.CreateDirectory(Path.GetDirectoryName(item.LocalPath))

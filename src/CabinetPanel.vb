@@ -244,7 +244,7 @@ Inherits ThemePanel
             'Create UserProgressBar
             Me.serverShow2 = New UserProgressBar
             serverShow2.FillStyle = UserProgressBar.FillStyleEnum.Texture
-            serverShow2.WrittenText = UserProgressBar.WTenum.Text
+            serverShow2.WrittenText = UserProgressBar.WrittenTextEnum.Text
             StyleTheme(serverShow2, "serverShow")
 
             If Settings.useMonitor Then

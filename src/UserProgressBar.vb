@@ -11,7 +11,7 @@ Public Class UserProgressBar
     Private Pimg As Bitmap
     Private Gr As Graphics
     Private Fclr As Color
-    Private WrText As WTenum
+    Private WrText As WrittenTextEnum
     Private FS As FillStyleEnum
 
 
@@ -21,7 +21,7 @@ Public Class UserProgressBar
         Minimum = 0
         Maximum = 100
         CurrentValue = 0
-        WrText = WTenum.PercentageWithSumbol
+        WrText = WrittenTextEnum.PercentageWithSumbol
         ProgressOrientation = OrientationEnum.Horisontal
         Me.Size = New System.Drawing.Size(100, 23)
         Me.BackgroundImageLayout = ImageLayout.Stretch
@@ -36,7 +36,7 @@ Public Class UserProgressBar
         Vertical
     End Enum
 
-    Enum WTenum
+    Enum WrittenTextEnum
         Text
         Percentage
         PercentageWithSumbol
@@ -99,11 +99,11 @@ Public Class UserProgressBar
         End Set
     End Property
 
-    Public Property WrittenText() As WTenum
+    Public Property WrittenText() As WrittenTextEnum
         Get
             Return WrText
         End Get
-        Set(ByVal value As WTenum)
+        Set(ByVal value As WrittenTextEnum)
             WrText = value
             DrawProgress()
         End Set
@@ -153,15 +153,15 @@ Public Class UserProgressBar
             Fbrush.Dispose()
             Dim drawText As String = String.Empty
             Select Case WrittenText
-                Case WTenum.None
+                Case WrittenTextEnum.None
                     drawText = String.Empty
-                Case WTenum.PartOfOne
+                Case WrittenTextEnum.PartOfOne
                     drawText = Math.Round(part, 2)
-                Case WTenum.Percentage
+                Case WrittenTextEnum.Percentage
                     drawText = CInt(part * 100)
-                Case WTenum.PercentageWithSumbol
+                Case WrittenTextEnum.PercentageWithSumbol
                     drawText = CInt(part * 100) & "%"
-                Case WTenum.Text
+                Case WrittenTextEnum.Text
                     drawText = Text
             End Select
             Dim sf As New StringFormat

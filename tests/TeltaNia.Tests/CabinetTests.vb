@@ -57,14 +57,14 @@ Class CabinetTests
     End Sub
 
     Public Shared Sub ProgressBarFillsFromMinimumWritesPartOfOneAndTakesZeroSize()
-        Using bar As New UserProgressBar With {.Size = New Drawing.Size(100, 20), .WrittenText = UserProgressBar.WTenum.None, .Maximum = 100, .Minimum = 50, .CurrentValue = 75}
+        Using bar As New UserProgressBar With {.Size = New Drawing.Size(100, 20), .WrittenText = UserProgressBar.WrittenTextEnum.None, .Maximum = 100, .Minimum = 50, .CurrentValue = 75}
             Dim image = CType(bar.BackgroundImage, Drawing.Bitmap)
             CheckEqual(Drawing.Color.Green.ToArgb(), image.GetPixel(40, 10).ToArgb(), "filled up to the value")
             CheckEqual(0, CInt(image.GetPixel(60, 10).A), "empty past the value")
             bar.Size = New Drawing.Size(0, 20)
         End Using
-        Using part As New UserProgressBar With {.Size = New Drawing.Size(100, 20), .WrittenText = UserProgressBar.WTenum.PartOfOne, .Maximum = 4, .CurrentValue = 1},
-              text As New UserProgressBar With {.Size = New Drawing.Size(100, 20), .Text = CStr(0.25), .WrittenText = UserProgressBar.WTenum.Text, .Maximum = 4, .CurrentValue = 1}
+        Using part As New UserProgressBar With {.Size = New Drawing.Size(100, 20), .WrittenText = UserProgressBar.WrittenTextEnum.PartOfOne, .Maximum = 4, .CurrentValue = 1},
+              text As New UserProgressBar With {.Size = New Drawing.Size(100, 20), .Text = CStr(0.25), .WrittenText = UserProgressBar.WrittenTextEnum.Text, .Maximum = 4, .CurrentValue = 1}
             For x = 0 To 99
                 For y = 0 To 19
                     CheckEqual(CType(text.BackgroundImage, Drawing.Bitmap).GetPixel(x, y).ToArgb(), CType(part.BackgroundImage, Drawing.Bitmap).GetPixel(x, y).ToArgb(), "1 of 4 written as " & text.Text)

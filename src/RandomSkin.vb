@@ -185,7 +185,9 @@ Class RandomSkin
                 Try
                     ' The count is read anew from the gallery, since others may have added skins.
                     Client.DownloadFile(Settings.randomSkin & "Skins.dat", Settings.mcpath & "Skins.dat")
-                    Count = File.ReadAllText(Settings.mcpath & "Skins.dat")
+                    ' An empty Skins.dat is a gallery with no skins yet.
+                    Dim countText = File.ReadAllText(Settings.mcpath & "Skins.dat")
+                    Count = If(countText = "", "0", countText)
                 Catch
                     MessageBox.Show("Ошибка чтения Skins.dat")
                     Exit Sub

@@ -49,4 +49,26 @@ Class GalleryTests
             Check(app.Visible("cp") And Not app.Visible("rs"), "back to the cabinet")
         End Using
     End Sub
+
+    Public Shared Sub GalleryTakesItsFirstSkinFromAnEmptySkinsDat()
+        File.WriteAllLines(Path.Combine(Data, "users.txt"), {"player1:secret1:150"})
+        File.WriteAllText(Path.Combine(Data, "skins", "Skins.dat"), "")
+        Using app As New Launcher()
+            app.LogIn("player1", "secret1")
+            app.Click("cp", "gallery")
+            Dim dialog As FileDialog = Harness.Field(Harness.Field(app.Manager, "rs"), "filedialog")
+            For Each number In {"1", "2"}
+                AnswerFile(dialog, Png(64, 32))
+                app.Click("rs", "addNewSkin")
+                CheckEqual("Скин успешно загружен !", Messages.Last(), "add message")
+                CheckEqual(number, File.ReadAllText(Path.Combine(Data, "skins", "Skins.dat")), "gallery count")
+                Check(File.ReadAllBytes(Path.Combine(Data, "skins", number & ".png")).SequenceEqual(File.ReadAllBytes(Png(64, 32))), "skin stored")
+            Next
+            File.WriteAllText(Path.Combine(Data, "skins", "Skins.dat"), "two")
+            AnswerFile(dialog, Png(64, 32))
+            app.Click("rs", "addNewSkin")
+            CheckEqual("Ошибка чтения Skins.dat", Messages.Last(), "a count that isn't a number")
+            CheckEqual("two", File.ReadAllText(Path.Combine(Data, "skins", "Skins.dat")), "count left as it was")
+        End Using
+    End Sub
 End Class
